@@ -419,7 +419,7 @@ Public Module LyricAligner
     Private Function FindOnPath(fileName As String) As String
         Dim pathValue = Environment.GetEnvironmentVariable("PATH")
         If String.IsNullOrEmpty(pathValue) Then Return Nothing
-        For Each dir In pathValue.Split(";"c)
+        For Each dir As String In pathValue.Split(";"c)
             ' PATH entries are split on ';' and stripped of quotes, and entries that make
             ' Path.Combine throw are skipped.
             Dim clean = dir.Trim().Trim(""""c)

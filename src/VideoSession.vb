@@ -465,6 +465,24 @@ Partial Public Class VideoSession
         End SyncLock
     End Sub
 
+    ' The engine calls here before it decodes a frame: hand it the
+    ' buffer to draw into. No picture id is needed, as OnDisplay reads
+    ' the buffer itself.
+    Private Function OnLock(ByVal opaque As IntPtr, ByVal planes As IntPtr) As IntPtr
+        SyncLock _gate
+            Marshal.WriteIntPtr(planes, _buffer)
+        End SyncLock
+        Return IntPtr.Zero
+    End Function
+
+    ' Let go of the frame buffer. Callers already hold the lock, or the
+    ' player is gone and no call-back can run any more.
+    Private Sub FreeBuffer()
+        If _raw <> IntPtr.Zero Then Marshal.FreeHGlobal(_raw)
+        _raw = IntPtr.Zero
+        _buffer = IntPtr.Zero
+    End Sub
+
     ' The engine calls here when a frame is ready in the buffer. Copy it
     ' out and have the interface thread draw it.
     Private Sub OnDisplay(ByVal opaque As IntPtr, ByVal picture As IntPtr)
