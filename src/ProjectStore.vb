@@ -132,7 +132,8 @@ Public Module ProjectStore
         ' from a default value.
         Using parsed = JsonDocument.Parse(json)
             Dim settings As JsonElement = Nothing
-            If Not parsed.RootElement.TryGetProperty("settings", settings) OrElse
+            If Not parsed.RootElement.TryGetProperty("settings", settings) AndAlso
+               Not parsed.RootElement.TryGetProperty("Settings", settings) OrElse
                settings.ValueKind <> JsonValueKind.Object Then
                 document.Settings.HighlightColor = ""
                 document.Settings.BaseColor = ""

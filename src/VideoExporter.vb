@@ -227,7 +227,9 @@ Public Module VideoExporter
         ' In filter syntax a colon separates options, so an unescaped drive letter would end the
         ' path value.
         escaped = escaped.Replace(":", "\:")
-        escaped = escaped.Replace("'", "\'")
+        ' Inside the single quotes a backslash is literal, so an apostrophe closes the quotes, adds
+        ' an escaped \' for the option parser and opens them again: O'Brien becomes O'\\\''Brien.
+        escaped = escaped.Replace("'", "'\\\''")
         ' Commas separate filters, semicolons separate filter chains and square brackets mark
         ' stream labels, so each is escaped.
         escaped = escaped.Replace(",", "\,")

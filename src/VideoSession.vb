@@ -276,8 +276,9 @@ Partial Public Class VideoSession
         If length > 0 AndAlso ms > length Then ms = length
 
         ' A stopped or ended player is started first so the new time applies to running
-        ' playback. A seek from these states therefore leaves the video playing.
-        If _player.State = VLCState.Ended OrElse _player.State = VLCState.Stopped OrElse _player.State = VLCState.NothingSpecial Then _player.Play()
+        ' playback. Play stops an ended player before starting it again. A seek from these states
+        ' therefore leaves the video playing.
+        If _player.State = VLCState.Ended OrElse _player.State = VLCState.Stopped OrElse _player.State = VLCState.NothingSpecial Then Play()
 
         _player.Time = ms
     End Sub
@@ -526,10 +527,13 @@ Partial Public Class VideoSession
         ' meantime, the generation differs and the frame is dropped.
         _dispatcher.BeginInvoke(DispatcherPriority.Render, DirectCast(Sub()
                                                                            Try
+                                                                               ' The field is read once, because OnCleanup may
+                                                                               ' clear it on the engine's thread meanwhile.
+                                                                               Dim bitmap As WriteableBitmap = _bitmap
                                                                                ' The size check rejects a bitmap made for a
                                                                                ' different format, even when the generation
                                                                                ' matches.
-                                                                               If generation = _generation AndAlso _bitmap IsNot Nothing AndAlso _bitmap.PixelWidth = width AndAlso _bitmap.PixelHeight = height Then _bitmap.WritePixels(New System.Windows.Int32Rect(0, 0, width, height), pixels, pitch, 0)
+                                                                               If generation = _generation AndAlso bitmap IsNot Nothing AndAlso bitmap.PixelWidth = width AndAlso bitmap.PixelHeight = height Then bitmap.WritePixels(New System.Windows.Int32Rect(0, 0, width, height), pixels, pitch, 0)
                                                                            Finally
                                                                                ' This is in Finally so that a failing WritePixels
                                                                                ' does not leave the flag at 1 and stop all drawing.

@@ -59,6 +59,14 @@ Public Class ExportTests
         Dim last = reports.Items.Last()
         Assert.Equal(1.0, last.Fraction)
         Assert.Equal("Export finished.", last.Message)
+
+        ' An apostrophe in the temporary folder, as in a user name such as O'Brien, reaches the filter.
+        Dim quoted = Directory.CreateDirectory(Path.Combine(Folder, "O'Brien")).FullName
+        Dim assPath = Path.Combine(quoted, "lyrics.ass")
+        AssWriter.Write(assPath, Lyrics, 2000, request.Settings, True)
+        request.OutputPath = Path.Combine(quoted, "named.mp4")
+        RunTool(ffmpeg, VideoExporter.BuildArguments(request, assPath, VideoExporter.ResolveTarget(request)).ToArray())
+        Assert.True(File.Exists(request.OutputPath))
     End Function
 
     <Fact>
