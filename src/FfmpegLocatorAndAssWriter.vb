@@ -47,13 +47,12 @@ Public Module FfmpegLocator
 
     Public Function MissingMessage() As String
         Dim toolsDir = Path.Combine(AppContext.BaseDirectory, "tools")
-        Dim sb = "MP4 export needs ffmpeg, and it was not found on this PC." & Environment.NewLine & Environment.NewLine &
+        Return "MP4 export needs ffmpeg, and it was not found on this PC." & Environment.NewLine & Environment.NewLine &
             "Saving a .ids project does not need ffmpeg. To export, install ffmpeg and either add it to PATH or place ffmpeg.exe in:" & Environment.NewLine &
             toolsDir & Environment.NewLine & Environment.NewLine &
             "You can also set the LORDETRO_FFMPEG environment variable to the full path of ffmpeg.exe." & Environment.NewLine & Environment.NewLine &
             "Download: https://ffmpeg.org/download.html" & Environment.NewLine &
             "Windows builds: https://www.gyan.dev/ffmpeg/builds/"
-        Return sb
     End Function
 
     Private Function FindOnPath() As String
@@ -182,12 +181,12 @@ Public Module AssWriter
 
         ' Counts only timed words whose text survives Escape. This is the return value, and
         ' zero means no lyric events are written.
-        Dim classifiedWords = 0
+        Dim timedWords = 0
         For Each place In places
             If place.Word IsNot Nothing AndAlso
                place.Word.StartMs IsNot Nothing AndAlso
                Escape(place.Word.Text).Length > 0 Then
-                classifiedWords += 1
+                timedWords += 1
             End If
         Next
 
@@ -211,10 +210,10 @@ Public Module AssWriter
 
         ' With no lines or no timed, printable words, only the header and the optional brand
         ' line are written.
-        If lines Is Nothing OrElse lines.Count = 0 OrElse classifiedWords = 0 Then
+        If lines Is Nothing OrElse lines.Count = 0 OrElse timedWords = 0 Then
             ' UTF-8 without a byte order mark.
             File.WriteAllText(path, ass.ToString(), New System.Text.UTF8Encoding(False))
-            Return classifiedWords
+            Return timedWords
         End If
 
         ' Every word start and effective end, plus 0 and the script end, becomes a cut. The
@@ -249,28 +248,28 @@ Public Module AssWriter
                 Continue For
             End If
 
-            Dim correctionIndex = LyricTiming.WordIndexAt(places, segStart, mediaLengthMs)
+            Dim activeIndex = LyricTiming.WordIndexAt(places, segStart, mediaLengthMs)
             Dim focusWord As LyricWord = Nothing
             Dim focusLine As Integer = 0
             Dim sweepCs As Integer = 0
 
-            If correctionIndex >= 0 Then
-                focusWord = places(correctionIndex).Word
-                focusLine = places(correctionIndex).LineIndex
+            If activeIndex >= 0 Then
+                focusWord = places(activeIndex).Word
+                focusLine = places(activeIndex).LineIndex
 
                 ' Sweep timing applies only to the dynamic style.
                 Dim fillEnd = If(highlightStyle = "dynamic", LyricTiming.FillEnd(focusWord), Nothing)
                 If fillEnd IsNot Nothing Then
-                    Dim heavyStart = CLng(focusWord.StartMs)
-                    Dim heavyEnd = CLng(fillEnd)
+                    Dim sweepStart = CLng(focusWord.StartMs)
+                    Dim sweepEnd = CLng(fillEnd)
                     ' When the segment starts inside the active word's fill span, it is
                     ' widened to the whole span so one event carries a single \kf sweep. For
                     ' example, 1000–2234 ms gives 1234 ms, which rounds to 123 cs.
-                    If segStart >= heavyStart AndAlso segStart < heavyEnd Then
-                        segStart = heavyStart
-                        segEnd = heavyEnd
-                        emittedThrough = heavyEnd
-                        sweepCs = CInt(Math.Round((heavyEnd - heavyStart) / 10R, MidpointRounding.AwayFromZero))
+                    If segStart >= sweepStart AndAlso segStart < sweepEnd Then
+                        segStart = sweepStart
+                        segEnd = sweepEnd
+                        emittedThrough = sweepEnd
+                        sweepCs = CInt(Math.Round((sweepEnd - sweepStart) / 10R, MidpointRounding.AwayFromZero))
                         ' A fill shorter than 5 ms rounds to 0 cs, so it is held at 1.
                         If sweepCs < 1 Then
                             sweepCs = 1
@@ -316,20 +315,20 @@ Public Module AssWriter
         Next
 
         File.WriteAllText(path, ass.ToString(), New System.Text.UTF8Encoding(False))
-        Return classifiedWords
+        Return timedWords
     End Function
 
     ' Resolve the top Y for a bottom, center, or top anchored lyric stack.
-    Private Function BlockTop(position As String, gap As Integer, blockHeight As Integer, includeWatermark As Boolean, pageHeight As Integer) As Integer
+    Private Function BlockTop(position As String, offset As Integer, blockHeight As Integer, includeWatermark As Boolean, pageHeight As Integer) As Integer
         ' Bottom anchoring ends the block 48 px above the frame bottom, raised by the offset;
         ' two 72 px lines with no offset start at 888. Top anchoring leaves 96 px when the
         ' brand line is shown. The result is clamped to 36–1000.
-        Dim top As Integer = 1032 - gap - blockHeight
+        Dim top As Integer = 1032 - offset - blockHeight
 
         If position = "top" Then
-            top = (If(includeWatermark, 96, 48)) + gap
+            top = (If(includeWatermark, 96, 48)) + offset
         ElseIf position = "center" Then
-            top = CInt((1080 - blockHeight) / 2R) - gap
+            top = CInt((1080 - blockHeight) / 2R) - offset
         End If
 
         If top < 36 Then
@@ -350,10 +349,10 @@ Public Module AssWriter
             Return ""
         End If
 
-        Dim acc = ColourTag(baseHex)
-        Dim hi = ColourTag(highHex)
-        Dim accBgr = Bgr(baseHex)
-        Dim hiBgr = Bgr(highHex)
+        Dim baseTag = ColourTag(baseHex)
+        Dim highTag = ColourTag(highHex)
+        Dim baseBgr = Bgr(baseHex)
+        Dim highBgr = Bgr(highHex)
         Dim parts As New List(Of String)()
 
         For Each word In line.Words
@@ -372,18 +371,18 @@ Public Module AssWriter
                 ' fixed while only the active word sweeps from the base colour (secondary) to
                 ' the highlight (primary).
                 If sweepCs > 0 AndAlso word Is active Then
-                    parts.Add("{\2c&H" & accBgr & "&\1c&H" & hiBgr & "&\kf" &
+                    parts.Add("{\2c&H" & baseBgr & "&\1c&H" & highBgr & "&\kf" &
                         sweepCs.ToString(Globalization.CultureInfo.InvariantCulture) & "}" & t)
                 ElseIf sweepCs > 0 Then
-                    Dim fillColor = If(isDone, hiBgr, accBgr)
+                    Dim fillColor = If(isDone, highBgr, baseBgr)
                     parts.Add("{\1c&H" & fillColor & "&\2c&H" & fillColor & "&\k0}" & t)
                 Else
-                    parts.Add((If(isDone, hi, acc)) & t)
+                    parts.Add((If(isDone, highTag, baseTag)) & t)
                 End If
             Else
                 ' static: whole line in the highlight colour;
-                ' progressive (default): active word highlighted, rest in the base colour
-                Dim colored = If(styleName = "static" OrElse word Is active, hi, acc)
+                ' scroll (default): active word highlighted, rest in the base colour
+                Dim colored = If(styleName = "static" OrElse word Is active, highTag, baseTag)
                 parts.Add(colored & t)
             End If
         Next
