@@ -121,7 +121,7 @@ Public Module VideoExporter
             'The inputs are the color source, declared with "lavfi", and the recording file.
             'The color source video is mapped with the recording audio, the subtitles filter is applied,
             'and the output stops at the end of the shortest stream.
-            Dim IsAudio As New List(Of String) From
+            Return New List(Of String) From
             {"-y", "-hide_banner",
              "-f", "lavfi", "-i",
              "color=c=0x0C0F14:size=" &
@@ -138,14 +138,12 @@ Public Module VideoExporter
              "-c:a", "aac", "-b:a", audioBitrate,
              "-sn", "-dn",
              "-movflags", "+faststart", request.OutputPath}
-            'Returns the final ffmpeg arguments for the audio export.
-            Return IsAudio
         End If
 
         'If the current request is for a video and not an audio recording,
         'the request video is the input and the filter is applied to it.
         'Its video and optional audio are mapped, and the codecs, presets, bitrates and pixel format are set.
-        Dim nonAudio As New List(Of String) From
+        Return New List(Of String) From
         {"-y", "-hide_banner",
          "-i", request.VideoPath,
          "-vf", BuildFilter(assPath, target.Height),
@@ -160,8 +158,6 @@ Public Module VideoExporter
          "-sn", "-dn",
          "-movflags", "+faststart",
          request.OutputPath}
-        'Returns the final ffmpeg arguments.
-        Return nonAudio
     End Function
 
     'This is just a small tool for building the canvas frame size for the lavfi color source video.
@@ -273,13 +269,13 @@ Public Module VideoExporter
         ' "Encoding 42%".
         Dim positionMs = ((hours * 3600.0) + (minutes * 60.0) + seconds) * 1000.0
         'Sets a var for what fraction of the media ffmpeg is at
-        Dim pcPosition = positionMs / durationMs
+        Dim fraction = positionMs / durationMs
 
         'Returns a value between 0 and 0.99.
         '1.00 is never reported here as the last step is the actual completion of the process.
-        If pcPosition < 0 Then Return 0
-        If pcPosition > 0.99 Then Return 0.99
-        Return pcPosition
+        If fraction < 0 Then Return 0
+        If fraction > 0.99 Then Return 0.99
+        Return fraction
     End Function
 
     'If the export is cancelled, this forces the stop by killing the render.
@@ -401,10 +397,10 @@ Public Module VideoExporter
             .RedirectStandardOutput = True
         }
         'Adds each of the built arguments.
-        For Each iterationArg In BuildArguments(request, assPath, target)
+        For Each arg In BuildArguments(request, assPath, target)
             ' ArgumentList passes each item as one argument and quotes it as needed, so paths with
             ' spaces need no manual quoting.
-            startinfo.ArgumentList.Add(iterationArg)
+            startinfo.ArgumentList.Add(arg)
         Next
 
         ' Written from the event handler thread and read after exit, so every access takes the
