@@ -50,9 +50,9 @@ Public Partial Class ExportWindow
         ' Suggest an output name beside the media so the first export needs no browsing.
         Dim dir = IO.Path.GetDirectoryName(mediaPath)
         ' For example "C:\m\song.mp3" suggests "C:\m\song-karaoke.mp4".
-        Dim stem = IO.Path.GetFileNameWithoutExtension(mediaPath) & "-karaoke.mp4"
+        Dim fileName = IO.Path.GetFileNameWithoutExtension(mediaPath) & "-karaoke.mp4"
         ' GetDirectoryName returns Nothing for a root path, so an empty folder is used instead.
-        OutputBox.Text = IO.Path.Combine(If(dir, ""), stem)
+        OutputBox.Text = IO.Path.Combine(If(dir, ""), fileName)
     End Sub
 
     Private Sub Quality_Checked(sender As Object, e As RoutedEventArgs)

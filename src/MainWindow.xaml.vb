@@ -56,10 +56,10 @@ Public Class MainWindow
             _video = New VideoSession(Dispatcher)
             AddHandler _video.FrameReady, AddressOf OnFrame
             AddHandler _video.PlaybackFailed, AddressOf OnPlaybackFailed
-        Catch ee As Exception
-            _videoError = ee.Message
+        Catch ex As Exception
+            _videoError = ex.Message
             VideoEmptyTitle.Text = "Playback is unavailable"
-            VideoEmptyBody.Text = ee.Message
+            VideoEmptyBody.Text = ex.Message
             StatusVideo.Text = "Playback unavailable"
         End Try
 
@@ -1425,18 +1425,18 @@ Public Class MainWindow
                         lineBlock.Inlines.Add(DynamicFill(word.Text, fraction, base, highlightBrush, family, settings.ActiveFontSize))
                     Else
                         Dim wordBrush As SolidColorBrush = base
-                        Dim gold As Boolean = False
+                        Dim useHighlight As Boolean = False
                         ' Static paints every word in the highlight colour. Scroll paints only the
                         ' current word. Dynamic paints the words that have finished, while the
                         ' current word gets the partial fill above.
                         If highlightStyle = "static" Then
-                            gold = True
+                            useHighlight = True
                         ElseIf highlightStyle = "scroll" AndAlso word Is currentWord Then
-                            gold = True
+                            useHighlight = True
                         ElseIf highlightStyle = "dynamic" AndAlso LyricTiming.WordHasFinished(places, word, clock, duration) Then
-                            gold = True
+                            useHighlight = True
                         End If
-                        If gold Then wordBrush = highlightBrush
+                        If useHighlight Then wordBrush = highlightBrush
                         lineBlock.Inlines.Add(New Run(word.Text) With {.Foreground = wordBrush})
                     End If
 
@@ -1842,8 +1842,8 @@ Public Class MainWindow
         AutoSyncButton.IsEnabled = False
         Dim saved As String = StatusVideo.Text
         Try
-            Dim plan As List(Of LyricLine) = Await Task.Run(Function() LyricAligner.Align(media, AddressOf ReportAlign))
-            ReplaceLines(plan)
+            Dim aligned As List(Of LyricLine) = Await Task.Run(Function() LyricAligner.Align(media, AddressOf ReportAlign))
+            ReplaceLines(aligned)
             _syncActive = False
             SyncToggle.IsChecked = False
             ' The index is 0 while Sync is off, so the next Sync or Mark starts from the first

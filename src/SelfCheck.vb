@@ -225,9 +225,9 @@ Public Module SelfCheck
             Throw New InvalidOperationException("Version 2 colours were not mapped. highlight=" & intermediate.Settings.HighlightColor & " base=" & intermediate.Settings.BaseColor & " default=" & intermediate.Settings.DefaultColor)
         End If
 
-        Dim audioPath = Path.Combine(folder, "version3.ids")
-        File.WriteAllText(audioPath, "{""version"":3,""mediaKind"":""audio"",""audioPath"":""D:\\missing\\song.mp3"",""settings"":{""baseColor"":""#C9A6FF"",""highlightColor"":""#FFFFFF"",""position"":""center""},""lines"":[{""text"":""Hi"",""words"":[{""text"":""Hi"",""startMs"":5,""endMs"":9}]}]}")
-        Dim audio = ProjectStore.Load(audioPath)
+        Dim audioProjectPath = Path.Combine(folder, "version3.ids")
+        File.WriteAllText(audioProjectPath, "{""version"":3,""mediaKind"":""audio"",""audioPath"":""D:\\missing\\song.mp3"",""settings"":{""baseColor"":""#C9A6FF"",""highlightColor"":""#FFFFFF"",""position"":""center""},""lines"":[{""text"":""Hi"",""words"":[{""text"":""Hi"",""startMs"":5,""endMs"":9}]}]}")
+        Dim audio = ProjectStore.Load(audioProjectPath)
         If audio.Version <> 3 OrElse audio.Lines(0).Words(0).StartMs <> 5 OrElse audio.Lines(0).Words(0).EndMs <> 9 Then
             Throw New InvalidOperationException("Version 3 words were not kept.")
         End If

@@ -87,9 +87,9 @@ Public Module TimeFormat
         End If
         ' A bare number without colon or suffix is taken as whole milliseconds; a decimal such as
         ' "1.5" fails here.
-        Dim any As Long
-        If Long.TryParse(normalized, NumberStyles.Integer, CultureInfo.InvariantCulture, any) AndAlso any >= 0 Then
-            result = any
+        Dim bareMs As Long
+        If Long.TryParse(normalized, NumberStyles.Integer, CultureInfo.InvariantCulture, bareMs) AndAlso bareMs >= 0 Then
+            result = bareMs
             Return True
         End If
         Return False
