@@ -132,7 +132,7 @@ Public Module LyricTiming
         If endMs <= startMs Then Return 1
         If clock <= startMs Then Return 0
         If clock >= endMs Then Return 1
-        Return (clock - startMs) / CDbl(endMs - startMs)
+        Return (clock - startMs) / (endMs - startMs)
     End Function
 
     Public Function FillEnd(word As LyricWord) As Long?

@@ -643,8 +643,8 @@ Public Class MainWindow
             _updatingSlider = True
             ' The maximum is kept at least 1 so the slider has a range before the duration is
             ' known.
-            SeekSlider.Maximum = Math.Max(1, CDbl(duration))
-            Dim position As Double = Math.Min(SeekSlider.Maximum, CDbl(ms))
+            SeekSlider.Maximum = Math.Max(1, duration)
+            Dim position As Double = Math.Min(SeekSlider.Maximum, ms)
             ' Small differences are ignored so the slider is not reset on every tick for no
             ' visible change.
             If Math.Abs(SeekSlider.Value - position) > 0.5 Then SeekSlider.Value = position
