@@ -151,11 +151,11 @@ Public Module LyricAligner
                     ' A token that begins with whitespace starts a new word, and one that doesn't
                     ' is glued onto the current word. For example, " hel" then "lo" becomes one
                     ' word "hello" spanning both tokens' times.
-                    Dim joinsPrevious = rawText.Length > 0 AndAlso Char.IsWhiteSpace(rawText(0))
+                    Dim startsWord = rawText.Length > 0 AndAlso Char.IsWhiteSpace(rawText(0))
                     Dim piece = rawText.Trim()
                     If piece.Length = 0 Then Continue For
 
-                    If current Is Nothing OrElse joinsPrevious Then
+                    If current Is Nothing OrElse startsWord Then
                         If current IsNot Nothing Then line.Words.Add(current)
                         current = New LyricWord() With {
                             .Text = piece,
